@@ -184,10 +184,9 @@ Partial Public Class Calculator
         For Each point In measureData.All.Values
             If (point IsNot Nothing) Then
                 For Each Channel In point.All.Values
-                    ' When any minimum is configured, every channel name met here must have an
-                    ' entry, or Item throws. A Ct at or below the minimum becomes +Infinity, which
-                    ' IsCtDetermined treats as undetermined.
-                    If Channel IsNot Nothing AndAlso IsCtDetermined(Channel.Ct) AndAlso Channel.Ct <= minCt.Item(Channel.Info.Name) Then
+                    ' A channel whose name has no minimum keeps its Ct. A Ct at or below the
+                    ' minimum becomes +Infinity, which IsCtDetermined treats as undetermined.
+                    If Channel IsNot Nothing AndAlso IsCtDetermined(Channel.Ct) AndAlso minCt.ContainsKey(Channel.Info.Name) AndAlso Channel.Ct <= minCt.Item(Channel.Info.Name) Then
                         Channel.Ct = Double.PositiveInfinity
                         isFiltered = True
                     End If
