@@ -67,10 +67,10 @@ Public Class CalculatorTests
     <InlineData(25.0, 20.0, "R2FailureMessage")>
     Public Sub RejectedLine_MarksEveryCalibratorRepeat(greenK1 As Double, greenK3 As Double, message As String)
         ' The first pair gives Green a slope of 0, the second |r| 0.945, below CorrCoefMin.
-        Dim reagents = MakeContext()
-        reagents.FilteredMeasuredValues.ReagentValues("K1") = Repeats(MakeMeasure(greenK1, 22, 23, 21), MakeMeasure(greenK1, 22, 23, 21))
-        reagents.FilteredMeasuredValues.ReagentValues("K3") = Repeats(MakeMeasure(greenK3, 30, 31, 29), MakeMeasure(greenK3, 30, 31, 29))
-        Dim result = Calculate(reagents)
+        Dim context = MakeContext()
+        context.FilteredMeasuredValues.ReagentValues("K1") = Repeats(MakeMeasure(greenK1, 22, 23, 21), MakeMeasure(greenK1, 22, 23, 21))
+        context.FilteredMeasuredValues.ReagentValues("K3") = Repeats(MakeMeasure(greenK3, 30, 31, 29), MakeMeasure(greenK3, 30, 31, 29))
+        Dim result = Calculate(context)
 
         Assert.Equal(E_RunStatus.Failure, result.RunStatus)
         Assert.Equal("CalibratorsFailureMessageEng", result.ErrorMessage1)
