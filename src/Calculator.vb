@@ -125,7 +125,7 @@ Partial Public Class Calculator
   ' appears in eighteen blocks (five reagent groups and the samples, for each of the three sets).
   ' A change to one copy has to be repeated in the others.
   If context.SourceMeasuredValues.ReagentValues.ContainsKey("K1") Then
-   If context.SourceMeasuredValues.ReagentValues("K1") Is Nothing = False And context.SourceMeasuredValues.ReagentValues("K1").Count > 0 Then
+   If context.SourceMeasuredValues.ReagentValues("K1") Is Nothing = False AndAlso context.SourceMeasuredValues.ReagentValues("K1").Count > 0 Then
     ' ReDim without Preserve allocates a fresh array of exactly Count slots. The loop below fills
     ' every slot, one per measure, in list order.
     ReDim sourceRunResults.Reagents.K1(context.SourceMeasuredValues.ReagentValues("K1").Count - 1)
@@ -210,7 +210,7 @@ Partial Public Class Calculator
   ' K2 is converted like K1, with the same skip rule for an absent or empty list and the same
   ' index alignment.
   If context.SourceMeasuredValues.ReagentValues.ContainsKey("K2") Then
-   If context.SourceMeasuredValues.ReagentValues("K2") Is Nothing = False And context.SourceMeasuredValues.ReagentValues("K2").Count > 0 Then
+   If context.SourceMeasuredValues.ReagentValues("K2") Is Nothing = False AndAlso context.SourceMeasuredValues.ReagentValues("K2").Count > 0 Then
     ReDim sourceRunResults.Reagents.K2(context.SourceMeasuredValues.ReagentValues("K2").Count - 1)
 
 
@@ -277,7 +277,7 @@ Partial Public Class Calculator
 
   ' The = True comparison here gives the same result as the bare ContainsKey used for K1 and K2.
   If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") = True Then
-   If context.SourceMeasuredValues.ReagentValues("Kminus") Is Nothing = False And context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+   If context.SourceMeasuredValues.ReagentValues("Kminus") Is Nothing = False AndAlso context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
     ReDim sourceRunResults.Reagents.Kminus(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
@@ -343,7 +343,7 @@ Partial Public Class Calculator
   ' Bminus follows the same rules: an absent or empty list is skipped, and each measure keeps its
   ' position.
   If context.SourceMeasuredValues.ReagentValues.ContainsKey("Bminus") = True Then
-   If context.SourceMeasuredValues.ReagentValues("Bminus") Is Nothing = False And context.SourceMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+   If context.SourceMeasuredValues.ReagentValues("Bminus") Is Nothing = False AndAlso context.SourceMeasuredValues.ReagentValues("Bminus").Count > 0 Then
     ReDim sourceRunResults.Reagents.Bminus(context.SourceMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
@@ -408,7 +408,7 @@ Partial Public Class Calculator
 
   ' K3 follows the same rules as the other reagent groups.
   If context.SourceMeasuredValues.ReagentValues.ContainsKey("K3") = True Then
-   If context.SourceMeasuredValues.ReagentValues("K3") Is Nothing = False And context.SourceMeasuredValues.ReagentValues("K3").Count > 0 Then
+   If context.SourceMeasuredValues.ReagentValues("K3") Is Nothing = False AndAlso context.SourceMeasuredValues.ReagentValues("K3").Count > 0 Then
     ReDim sourceRunResults.Reagents.K3(context.SourceMeasuredValues.ReagentValues("K3").Count - 1)
 
 
@@ -571,7 +571,7 @@ Partial Public Class Calculator
   ' Processed K1 is skipped when absent or empty, independently of the source set. K1 can
   ' therefore be present in one set and missing in another.
   If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K1") Then
-   If context.ProcessedMeasuredValues.ReagentValues("K1") Is Nothing = False And context.ProcessedMeasuredValues.ReagentValues("K1").Count > 0 Then
+   If context.ProcessedMeasuredValues.ReagentValues("K1") Is Nothing = False AndAlso context.ProcessedMeasuredValues.ReagentValues("K1").Count > 0 Then
     ReDim processedRunResults.Reagents.K1(context.ProcessedMeasuredValues.ReagentValues("K1").Count - 1)
 
 
@@ -636,7 +636,7 @@ Partial Public Class Calculator
 
 
   If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K2") Then
-   If context.ProcessedMeasuredValues.ReagentValues("K2") Is Nothing = False And context.ProcessedMeasuredValues.ReagentValues("K2").Count > 0 Then
+   If context.ProcessedMeasuredValues.ReagentValues("K2") Is Nothing = False AndAlso context.ProcessedMeasuredValues.ReagentValues("K2").Count > 0 Then
     ReDim processedRunResults.Reagents.K2(context.ProcessedMeasuredValues.ReagentValues("K2").Count - 1)
 
 
@@ -700,7 +700,7 @@ Partial Public Class Calculator
   End If
 
   If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") = True Then
-   If context.ProcessedMeasuredValues.ReagentValues("Kminus") Is Nothing = False And context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+   If context.ProcessedMeasuredValues.ReagentValues("Kminus") Is Nothing = False AndAlso context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
     ReDim processedRunResults.Reagents.Kminus(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
@@ -763,7 +763,7 @@ Partial Public Class Calculator
   End If
 
   If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Bminus") = True Then
-   If context.ProcessedMeasuredValues.ReagentValues("Bminus") Is Nothing = False And context.ProcessedMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+   If context.ProcessedMeasuredValues.ReagentValues("Bminus") Is Nothing = False AndAlso context.ProcessedMeasuredValues.ReagentValues("Bminus").Count > 0 Then
     ReDim processedRunResults.Reagents.Bminus(context.ProcessedMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
@@ -826,7 +826,7 @@ Partial Public Class Calculator
   End If
 
   If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K3") = True Then
-   If context.ProcessedMeasuredValues.ReagentValues("K3") Is Nothing = False And context.ProcessedMeasuredValues.ReagentValues("K3").Count > 0 Then
+   If context.ProcessedMeasuredValues.ReagentValues("K3") Is Nothing = False AndAlso context.ProcessedMeasuredValues.ReagentValues("K3").Count > 0 Then
     ReDim processedRunResults.Reagents.K3(context.ProcessedMeasuredValues.ReagentValues("K3").Count - 1)
 
 
@@ -984,7 +984,7 @@ Partial Public Class Calculator
   ' Filtered K1 is skipped when absent or empty, regardless of what the source and processed sets
   ' held.
   If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K1") Then
-   If context.FilteredMeasuredValues.ReagentValues("K1") Is Nothing = False And context.FilteredMeasuredValues.ReagentValues("K1").Count > 0 Then
+   If context.FilteredMeasuredValues.ReagentValues("K1") Is Nothing = False AndAlso context.FilteredMeasuredValues.ReagentValues("K1").Count > 0 Then
     ReDim filteredRunResults.Reagents.K1(context.FilteredMeasuredValues.ReagentValues("K1").Count - 1)
 
 
@@ -1049,7 +1049,7 @@ Partial Public Class Calculator
 
 
   If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K2") Then
-   If context.FilteredMeasuredValues.ReagentValues("K2") Is Nothing = False And context.FilteredMeasuredValues.ReagentValues("K2").Count > 0 Then
+   If context.FilteredMeasuredValues.ReagentValues("K2") Is Nothing = False AndAlso context.FilteredMeasuredValues.ReagentValues("K2").Count > 0 Then
     ReDim filteredRunResults.Reagents.K2(context.FilteredMeasuredValues.ReagentValues("K2").Count - 1)
 
 
@@ -1113,7 +1113,7 @@ Partial Public Class Calculator
   End If
 
   If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") = True Then
-   If context.FilteredMeasuredValues.ReagentValues("Kminus") Is Nothing = False And context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+   If context.FilteredMeasuredValues.ReagentValues("Kminus") Is Nothing = False AndAlso context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
     ReDim filteredRunResults.Reagents.Kminus(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
@@ -1176,7 +1176,7 @@ Partial Public Class Calculator
   End If
 
   If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Bminus") = True Then
-   If context.FilteredMeasuredValues.ReagentValues("Bminus") Is Nothing = False And context.FilteredMeasuredValues.ReagentValues("Bminus").Count > 0 Then
+   If context.FilteredMeasuredValues.ReagentValues("Bminus") Is Nothing = False AndAlso context.FilteredMeasuredValues.ReagentValues("Bminus").Count > 0 Then
     ReDim filteredRunResults.Reagents.Bminus(context.FilteredMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
@@ -1239,7 +1239,7 @@ Partial Public Class Calculator
   End If
 
   If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K3") = True Then
-   If context.FilteredMeasuredValues.ReagentValues("K3") Is Nothing = False And context.FilteredMeasuredValues.ReagentValues("K3").Count > 0 Then
+   If context.FilteredMeasuredValues.ReagentValues("K3") Is Nothing = False AndAlso context.FilteredMeasuredValues.ReagentValues("K3").Count > 0 Then
     ReDim filteredRunResults.Reagents.K3(context.FilteredMeasuredValues.ReagentValues("K3").Count - 1)
 
 

@@ -12,6 +12,10 @@ Public Class CalculatorTests
         Dim context = MakeContext()
         ' Green's second K1 repeat off the line: K -3.875, B 39.5833, r -0.99879.
         context.FilteredMeasuredValues.ReagentValues("K1")(1) = MakeMeasure(20.5, 22, 23, 21)
+        ' A group that the host hands in as Nothing is skipped in every view.
+        For Each view In {context.SourceMeasuredValues, context.ProcessedMeasuredValues, context.FilteredMeasuredValues}
+            view.ReagentValues("Kminus") = Nothing
+        Next
         Dim result = Calculate(context)
 
         Assert.Equal(E_RunStatus.Success, result.RunStatus)
