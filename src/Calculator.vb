@@ -1,5 +1,5 @@
 Imports CalculationLib
-Imports NumericalMethodsLibrary
+Imports NumericalMethods
 
 Partial Public Class Calculator
  Implements CalculationLib.ICalculator
@@ -108,13 +108,13 @@ Partial Public Class Calculator
   sourceRunResults.RunValues.Orange = New RunDataForChannel
   sourceRunResults.RunValues.Red = New RunDataForChannel
 
-  Dim thresholdRes As Dictionary(Of String, Object)
+  Dim sourceThresholds As Dictionary(Of String, Object)
   ' The threshold entry is taken only when present and typed as Dictionary(Of String, Object). A
-  ' missing key or any other type leaves thresholdRes as Nothing, and the CType is skipped rather
-  ' than throwing.
+  ' missing key or any other type leaves sourceThresholds as Nothing, and the CType is skipped
+  ' rather than throwing.
   If context.SourceMeasuredValues.RunValues.ContainsKey("Threashold") Then
    If TypeOf (context.SourceMeasuredValues.RunValues("Threashold")) Is Dictionary(Of String, Object) Then
-    thresholdRes = CType(context.SourceMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
+    sourceThresholds = CType(context.SourceMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
    End If
   End If
 
@@ -476,9 +476,9 @@ Partial Public Class Calculator
   ' a collection, not Nothing. With zero samples, ReDim to -1 gives an empty array rather than
   ' Nothing, and the loop below does not run.
   ReDim sourceRunResults.Samples(context.SourceMeasuredValues.Samples.Count - 1)
-  Dim intex = 0
-  ' intex follows the For Each order, so Samples(i) is the i-th input sample. A sample without a
-  ' Mix1 point still gets a SampleMeasureData, with no points.
+  Dim sourceSampleIndex = 0
+  ' sourceSampleIndex follows the For Each order, so Samples(i) is the i-th input sample. A sample
+  ' without a Mix1 point still gets a SampleMeasureData, with no points.
   For Each measure In context.SourceMeasuredValues.Samples
    Dim points As New Dictionary(Of String, Calculator.PointData)
    If measure.Points.ContainsKey("Mix1") Then
@@ -530,22 +530,22 @@ Partial Public Class Calculator
     points.Add("Mix1", pointData)
    End If
    'measure
-   sourceRunResults.Samples(intex) = New Calculator.SampleMeasureData(points)
+   sourceRunResults.Samples(sourceSampleIndex) = New Calculator.SampleMeasureData(points)
    ' Age and Sex are copied for every sample, including one with no Mix1 point, so demographic
    ' data is never lost with the curves.
-   sourceRunResults.Samples(intex).Age = measure.Age
-   sourceRunResults.Samples(intex).Sex = measure.Sex
+   sourceRunResults.Samples(sourceSampleIndex).Age = measure.Age
+   sourceRunResults.Samples(sourceSampleIndex).Sex = measure.Sex
    ' The biomaterial text is matched exactly against three names. Any other text matches none of
    ' them and leaves Biomaterial at the value SampleMeasureData starts with. So does Nothing,
    ' which VB compares as an empty string.
    If measure.Biomaterial = "Swab" Then
-    sourceRunResults.Samples(intex).Biomaterial = E_Biomaterials.Swab
+    sourceRunResults.Samples(sourceSampleIndex).Biomaterial = E_Biomaterials.Swab
    ElseIf measure.Biomaterial = "Smear" Then
-    sourceRunResults.Samples(intex).Biomaterial = E_Biomaterials.Smear
+    sourceRunResults.Samples(sourceSampleIndex).Biomaterial = E_Biomaterials.Smear
    ElseIf measure.Biomaterial = "NotDetermined" Then
-    sourceRunResults.Samples(intex).Biomaterial = E_Biomaterials.NotDetermined
+    sourceRunResults.Samples(sourceSampleIndex).Biomaterial = E_Biomaterials.NotDetermined
    End If
-   intex += 1
+   sourceSampleIndex += 1
   Next
 #End Region
 
@@ -560,11 +560,11 @@ Partial Public Class Calculator
   processedRunResults.RunValues.Red = New RunDataForChannel
 
   ' The same rule applies to the processed set: a wrong type or a missing key leaves
-  ' thresholdRes1 as Nothing.
-  Dim thresholdRes1 As Dictionary(Of String, Object)
+  ' processedThresholds as Nothing.
+  Dim processedThresholds As Dictionary(Of String, Object)
   If context.ProcessedMeasuredValues.RunValues.ContainsKey("Threashold") Then
    If TypeOf (context.ProcessedMeasuredValues.RunValues("Threashold")) Is Dictionary(Of String, Object) Then
-    thresholdRes1 = CType(context.ProcessedMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
+    processedThresholds = CType(context.ProcessedMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
    End If
   End If
 
@@ -892,9 +892,10 @@ Partial Public Class Calculator
   ' the source, processed and filtered sets hold the same number of samples in the same order.
   ' Index i refers to the same sample across the three arrays only if the inputs line up.
   ReDim processedRunResults.Samples(context.ProcessedMeasuredValues.Samples.Count - 1)
-  ' Each set has its own counter starting at 0 (intex, intexXX, intexXXX). Reusing the source
-  ' counter without resetting it would start this array at the wrong slot and run past its end.
-  Dim intexXX = 0
+  ' Each set has its own counter starting at 0 (sourceSampleIndex, processedSampleIndex,
+  ' filteredSampleIndex). Reusing the source counter without resetting it would start this array
+  ' at the wrong slot and run past its end.
+  Dim processedSampleIndex = 0
   ' The processed samples loop matches the source one, including the fallback for samples without
   ' Mix1.
   For Each measure In context.ProcessedMeasuredValues.Samples
@@ -948,19 +949,19 @@ Partial Public Class Calculator
     points.Add("Mix1", pointData)
    End If
    'measure
-   processedRunResults.Samples(intexXX) = New Calculator.SampleMeasureData(points)
-   processedRunResults.Samples(intexXX).Age = measure.Age
-   processedRunResults.Samples(intexXX).Sex = measure.Sex
+   processedRunResults.Samples(processedSampleIndex) = New Calculator.SampleMeasureData(points)
+   processedRunResults.Samples(processedSampleIndex).Age = measure.Age
+   processedRunResults.Samples(processedSampleIndex).Sex = measure.Sex
    ' Biomaterial is mapped again for each set. It is read from each set's own sample, not copied
    ' from the source set.
    If measure.Biomaterial = "Swab" Then
-    processedRunResults.Samples(intexXX).Biomaterial = E_Biomaterials.Swab
+    processedRunResults.Samples(processedSampleIndex).Biomaterial = E_Biomaterials.Swab
    ElseIf measure.Biomaterial = "Smear" Then
-    processedRunResults.Samples(intexXX).Biomaterial = E_Biomaterials.Smear
+    processedRunResults.Samples(processedSampleIndex).Biomaterial = E_Biomaterials.Smear
    ElseIf measure.Biomaterial = "NotDetermined" Then
-    processedRunResults.Samples(intexXX).Biomaterial = E_Biomaterials.NotDetermined
+    processedRunResults.Samples(processedSampleIndex).Biomaterial = E_Biomaterials.NotDetermined
    End If
-   intexXX += 1
+   processedSampleIndex += 1
   Next
 #End Region
 
@@ -972,12 +973,12 @@ Partial Public Class Calculator
   filteredRunResults.RunValues.Orange = New RunDataForChannel
   filteredRunResults.RunValues.Red = New RunDataForChannel
 
-  ' The same rule applies to the filtered set: thresholdRes2 stays Nothing unless the entry is a
-  ' Dictionary(Of String, Object).
-  Dim thresholdRes2 As Dictionary(Of String, Object)
+  ' The same rule applies to the filtered set: filteredThresholds stays Nothing unless the entry
+  ' is a Dictionary(Of String, Object).
+  Dim filteredThresholds As Dictionary(Of String, Object)
   If context.FilteredMeasuredValues.RunValues.ContainsKey("Threashold") Then
    If TypeOf (context.FilteredMeasuredValues.RunValues("Threashold")) Is Dictionary(Of String, Object) Then
-    thresholdRes2 = CType(context.FilteredMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
+    filteredThresholds = CType(context.FilteredMeasuredValues.RunValues("Threashold"), Dictionary(Of String, Object))
    End If
   End If
 
@@ -1304,7 +1305,7 @@ Partial Public Class Calculator
   ' The same rule applies to the filtered set: its array length comes from FilteredMeasuredValues
   ' alone. It is not compared with the other two sets.
   ReDim filteredRunResults.Samples(context.FilteredMeasuredValues.Samples.Count - 1)
-  Dim intexXXX = 0
+  Dim filteredSampleIndex = 0
   ' Samples without Mix1 still get an entry, so the filtered array has one slot per filtered
   ' input sample.
   For Each measure In context.FilteredMeasuredValues.Samples
@@ -1358,19 +1359,19 @@ Partial Public Class Calculator
     points.Add("Mix1", pointData)
    End If
    'measure
-   filteredRunResults.Samples(intexXXX) = New Calculator.SampleMeasureData(points)
-   filteredRunResults.Samples(intexXXX).Age = measure.Age
-   filteredRunResults.Samples(intexXXX).Sex = measure.Sex
+   filteredRunResults.Samples(filteredSampleIndex) = New Calculator.SampleMeasureData(points)
+   filteredRunResults.Samples(filteredSampleIndex).Age = measure.Age
+   filteredRunResults.Samples(filteredSampleIndex).Sex = measure.Sex
    ' Any biomaterial text other than the three names leaves the default, as in the other two
    ' sets.
    If measure.Biomaterial = "Swab" Then
-    filteredRunResults.Samples(intexXXX).Biomaterial = E_Biomaterials.Swab
+    filteredRunResults.Samples(filteredSampleIndex).Biomaterial = E_Biomaterials.Swab
    ElseIf measure.Biomaterial = "Smear" Then
-    filteredRunResults.Samples(intexXXX).Biomaterial = E_Biomaterials.Smear
+    filteredRunResults.Samples(filteredSampleIndex).Biomaterial = E_Biomaterials.Smear
    ElseIf measure.Biomaterial = "NotDetermined" Then
-    filteredRunResults.Samples(intexXXX).Biomaterial = E_Biomaterials.NotDetermined
+    filteredRunResults.Samples(filteredSampleIndex).Biomaterial = E_Biomaterials.NotDetermined
    End If
-   intexXXX += 1
+   filteredSampleIndex += 1
   Next
 
 #End Region
@@ -2126,11 +2127,11 @@ Partial Public Class Calculator
   ' Run-level values go into the ResultContext's own AdditionalMixResults, apart from the
   ' per-sample ones. B, K and Corrcoef are written for all four channels with no Nothing checks.
   ' res.AdditionalResults.Mixes.Mix1 and each channel object must therefore exist.
-  Dim runMixCount = New CalculationLib.AdditionalResultForMix
+  Dim runMix = New CalculationLib.AdditionalResultForMix
   ' The run-level results use Mix1 only, matching the single mix read from the input.
-  resultContext.AdditionalMixResults.Add("Mix1", runMixCount)
+  resultContext.AdditionalMixResults.Add("Mix1", runMix)
   Dim runChannel As New CalculationLib.AdditionalResultForChannel
-  runMixCount.ChannelResults.Add("Green", runChannel)
+  runMix.ChannelResults.Add("Green", runChannel)
   If runChannel.Results.ContainsKey("B") Then
    runChannel.Results("B") = res.AdditionalResults.Mixes.Mix1.Channels.Green.B
   Else
@@ -2150,7 +2151,7 @@ Partial Public Class Calculator
   ' A new channel object is needed again here. Otherwise Yellow would share Green's Results
   ' dictionary and overwrite its B, K and Corrcoef.
   runChannel = New CalculationLib.AdditionalResultForChannel
-  runMixCount.ChannelResults.Add("Yellow", runChannel)
+  runMix.ChannelResults.Add("Yellow", runChannel)
   If runChannel.Results.ContainsKey("B") Then
    runChannel.Results("B") = res.AdditionalResults.Mixes.Mix1.Channels.Yellow.B
   Else
@@ -2169,7 +2170,7 @@ Partial Public Class Calculator
 
   ' A fresh object keeps Orange's values apart from Yellow's.
   runChannel = New CalculationLib.AdditionalResultForChannel
-  runMixCount.ChannelResults.Add("Orange", runChannel)
+  runMix.ChannelResults.Add("Orange", runChannel)
   If runChannel.Results.ContainsKey("B") Then
    runChannel.Results("B") = res.AdditionalResults.Mixes.Mix1.Channels.Orange.B
   Else
@@ -2189,7 +2190,7 @@ Partial Public Class Calculator
 
   ' A fresh object keeps Red's values apart from Orange's.
   runChannel = New CalculationLib.AdditionalResultForChannel
-  runMixCount.ChannelResults.Add("Red", runChannel)
+  runMix.ChannelResults.Add("Red", runChannel)
   If runChannel.Results.ContainsKey("B") Then
    runChannel.Results("B") = res.AdditionalResults.Mixes.Mix1.Channels.Red.B
   Else
