@@ -42,20 +42,20 @@ Partial Public Class Calculator
             res = Math.Max(res, GetRegressionParams(PosRedLR, SerieValues, results.Graphs.ChartRed.CalibrationLine, results.AdditionalResults.Mixes.Mix1.Channels.Red))
 
             If (res <> CalibratorResultStatus.Ok) Then
-                Dim erm As String = Nothing
-                Dim erm4 As String = Nothing
+                Dim errorMessage1 As String = Nothing
+                Dim errorMessage2 As String = Nothing
                 If (res = CalibratorResultStatus.BadSlope) Then
-                    erm = SerieValues.CalibratorFailureMessageEng
-                    erm4 = SerieValues.CalibratorFailureMessageRus
+                    errorMessage1 = SerieValues.CalibratorFailureMessageEng
+                    errorMessage2 = SerieValues.CalibratorFailureMessageRus
                 ElseIf (res = CalibratorResultStatus.BadCorrelation) Then
-                    erm = SerieValues.R2FailureMessageEng
-                    erm4 = SerieValues.R2FailureMessageRus
+                    errorMessage1 = SerieValues.R2FailureMessageEng
+                    errorMessage2 = SerieValues.R2FailureMessageRus
                 End If
                 ' A failed calibration line marks every calibrator repeat as an error, overriding
                 ' the per-repeat OK messages.
-                SetAllResults(results.Reagents.K1, True, erm, erm4)
-                SetAllResults(results.Reagents.K2, True, erm, erm4)
-                SetAllResults(results.Reagents.K3, True, erm, erm4)
+                SetAllResults(results.Reagents.K1, True, errorMessage1, errorMessage2)
+                SetAllResults(results.Reagents.K2, True, errorMessage1, errorMessage2)
+                SetAllResults(results.Reagents.K3, True, errorMessage1, errorMessage2)
                 isCalibratorsRight = False
             End If
         End If
@@ -92,7 +92,7 @@ Partial Public Class Calculator
 
 #Region "Ct"
 
-    Private Shared Sub Append2(ByVal sb As System.Text.StringBuilder, ByVal str As String)
+    Private Shared Sub AppendListItem(ByVal sb As System.Text.StringBuilder, ByVal str As String)
         If (sb.Length > 0) Then
             sb.Append(", ")
         End If
@@ -252,8 +252,8 @@ Partial Public Class Calculator
 
         Dim pos As Boolean = False
         Dim vko As Boolean = False
-        Dim errComment As New System.Text.StringBuilder
-        Dim errComment4 As New System.Text.StringBuilder
+        Dim errComment1 As New System.Text.StringBuilder
+        Dim errComment2 As New System.Text.StringBuilder
         For Each point In measureData.All.Values
             If (point IsNot Nothing) Then
                 For Each Channel In point.All.Values
@@ -265,8 +265,8 @@ Partial Public Class Calculator
                                 pos = True
                             End If
 
-                            AppendChannelBinding(errComment, Channel.Info.ChannelBinding1, serieValues.FailurePos)
-                            AppendChannelBinding(errComment4, Channel.Info.ChannelBinding2, serieValues.FailurePos)
+                            AppendChannelBinding(errComment1, Channel.Info.ChannelBinding1, serieValues.FailurePos)
+                            AppendChannelBinding(errComment2, Channel.Info.ChannelBinding2, serieValues.FailurePos)
                         End If
 
                     End If
@@ -274,17 +274,17 @@ Partial Public Class Calculator
             End If
         Next
 
-        Dim message As String
-        Dim message4 As String
+        Dim message1 As String
+        Dim message2 As String
         If (pos Or vko) Then
-            message = String.Format("{0} ({1})", serieValues.ContaminationMessageEng, errComment.ToString())
-            message4 = String.Format("{0} ({1})", serieValues.ContaminationMessageRus, errComment4.ToString())
+            message1 = String.Format("{0} ({1})", serieValues.ContaminationMessageEng, errComment1.ToString())
+            message2 = String.Format("{0} ({1})", serieValues.ContaminationMessageRus, errComment2.ToString())
         Else
-            message = serieValues.ControlOKMessageEng
-            message4 = serieValues.ControlOKMessageRus
+            message1 = serieValues.ControlOKMessageEng
+            message2 = serieValues.ControlOKMessageRus
         End If
 
-        Dim endResult As EndResultData = CreateEndResult(measureData, pos, message, message4)
+        Dim endResult As EndResultData = CreateEndResult(measureData, pos, message1, message2)
 
         If (isRegressionsRight) Then
             ' The cell count comes from the green channel only, and only when the calibration
@@ -336,28 +336,28 @@ Partial Public Class Calculator
         Dim green As CtState = GetCtState(measureData.Mix1.Green.Ct, serieValues.CtVKO, serieValues.CtVKO)
 
 
-        Dim channest As CtState = CtState.Undefined
+        Dim targetStates As CtState = CtState.Undefined
         Dim channel_state As CtState = CtState.Undefined
         Dim phylo As New System.Text.StringBuilder
 
 
         channel_state = GetCtState(measureData.Mix1.Yellow.Ct, serieValues.CtRes9, serieValues.CtRes9)
         ' CtState is used as bit flags: states are ORed together here and tested with And below.
-        channest = channest Or channel_state
+        targetStates = targetStates Or channel_state
         If (channel_state And CtState.Low) Then
-            Append2(phylo, serieValues.A9Eng)
+            AppendListItem(phylo, serieValues.A9Eng)
         End If
 
         channel_state = GetCtState(measureData.Mix1.Orange.Ct, serieValues.CtRes7, serieValues.CtRes7)
-        channest = channest Or channel_state
+        targetStates = targetStates Or channel_state
         If (channel_state And CtState.Low) Then
-            Append2(phylo, serieValues.A7Eng)
+            AppendListItem(phylo, serieValues.A7Eng)
         End If
 
         channel_state = GetCtState(measureData.Mix1.Red.Ct, serieValues.CtRes56, serieValues.CtRes56)
-        channest = channest Or channel_state
+        targetStates = targetStates Or channel_state
         If (channel_state And CtState.Low) Then
-            Append2(phylo, serieValues.A56Eng)
+            AppendListItem(phylo, serieValues.A56Eng)
         End If
 
 
@@ -444,9 +444,9 @@ Partial Public Class Calculator
         ' Low (Ct <= CtVKO). Then any Low target gives positive, otherwise any High target gives
         ' controversial, otherwise negative.
         If (green And CtState.Low) Then
-            If (channest And CtState.Low) Then
+            If (targetStates And CtState.Low) Then
                 endResult.AdditionalResults.Quality_HPV_HR = serieValues.PositiveSampleResultEng
-            ElseIf (channest And CtState.High) Then
+            ElseIf (targetStates And CtState.High) Then
                 endResult.AdditionalResults.Quality_HPV_HR = serieValues.ControversialSampleResultEng
             Else
                 endResult.AdditionalResults.Quality_HPV_HR = serieValues.NegativeSampleResultEng
