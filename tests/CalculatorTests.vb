@@ -1,5 +1,5 @@
 ''' <summary>
-''' One test a job of ICalculator.Calculate (shared/PLAN.md), then the rules that they rest on.
+''' What a caller of ICalculator.Calculate gets from each kind of run, then the rules behind it.
 ''' </summary>
 Public Class CalculatorTests
 
