@@ -131,7 +131,7 @@ Partial Public Class Calculator
     ReDim sourceRunResults.Reagents.K1(context.SourceMeasuredValues.ReagentValues("K1").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.SourceMeasuredValues.ReagentValues("K1")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      ' Only the Mix1 point is read. Any other mix in measure.Points is dropped without notice.
@@ -197,11 +197,11 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     sourceRunResults.Reagents.K1(graphIndex) = New Calculator.MeasureData(points)
-     ' graphIndex advances for every measure, including one with no Mix1 point. Such a measure is
+     sourceRunResults.Reagents.K1(measureIndex) = New Calculator.MeasureData(points)
+     ' measureIndex advances for every measure, including one with no Mix1 point. Such a measure is
      ' still stored, with an empty points dictionary. That keeps K1(i) tied to the i-th measure
      ' of the input list, and no slot of the array stays Nothing.
-     graphIndex += 1
+     measureIndex += 1
     Next
    End If
   End If
@@ -214,7 +214,7 @@ Partial Public Class Calculator
     ReDim sourceRunResults.Reagents.K2(context.SourceMeasuredValues.ReagentValues("K2").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.SourceMeasuredValues.ReagentValues("K2")
 
      Dim points As New Dictionary(Of String, Calculator.PointData)
@@ -267,10 +267,10 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     sourceRunResults.Reagents.K2(graphIndex) = New Calculator.MeasureData(points)
+     sourceRunResults.Reagents.K2(measureIndex) = New Calculator.MeasureData(points)
      ' As for K1, a measure without Mix1 still takes its slot, so K2(i) matches the i-th input
      ' measure.
-     graphIndex += 1
+     measureIndex += 1
     Next
    End If
   End If
@@ -281,7 +281,7 @@ Partial Public Class Calculator
     ReDim sourceRunResults.Reagents.Kminus(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.SourceMeasuredValues.ReagentValues("Kminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -333,9 +333,9 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     sourceRunResults.Reagents.Kminus(graphIndex) = New Calculator.MeasureData(points)
+     sourceRunResults.Reagents.Kminus(measureIndex) = New Calculator.MeasureData(points)
      ' Kminus(i) stays aligned with the i-th input measure, whether or not it had a Mix1 point.
-     graphIndex += 1
+     measureIndex += 1
     Next
    End If
   End If
@@ -347,7 +347,7 @@ Partial Public Class Calculator
     ReDim sourceRunResults.Reagents.Bminus(context.SourceMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.SourceMeasuredValues.ReagentValues("Bminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -399,9 +399,9 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     sourceRunResults.Reagents.Bminus(graphIndex) = New Calculator.MeasureData(points)
+     sourceRunResults.Reagents.Bminus(measureIndex) = New Calculator.MeasureData(points)
      ' Every Bminus slot is filled, an empty MeasureData standing in for a measure without Mix1.
-     graphIndex += 1
+     measureIndex += 1
     Next
    End If
   End If
@@ -412,7 +412,7 @@ Partial Public Class Calculator
     ReDim sourceRunResults.Reagents.K3(context.SourceMeasuredValues.ReagentValues("K3").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.SourceMeasuredValues.ReagentValues("K3")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -464,9 +464,9 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     sourceRunResults.Reagents.K3(graphIndex) = New Calculator.MeasureData(points)
+     sourceRunResults.Reagents.K3(measureIndex) = New Calculator.MeasureData(points)
      ' K3(i) matches the i-th input measure, with no Nothing slots.
-     graphIndex += 1
+     measureIndex += 1
     Next
    End If
   End If
@@ -575,7 +575,7 @@ Partial Public Class Calculator
     ReDim processedRunResults.Reagents.K1(context.ProcessedMeasuredValues.ReagentValues("K1").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.ProcessedMeasuredValues.ReagentValues("K1")
 
      Dim points As New Dictionary(Of String, Calculator.PointData)
@@ -628,8 +628,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     processedRunResults.Reagents.K1(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     processedRunResults.Reagents.K1(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -640,7 +640,7 @@ Partial Public Class Calculator
     ReDim processedRunResults.Reagents.K2(context.ProcessedMeasuredValues.ReagentValues("K2").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.ProcessedMeasuredValues.ReagentValues("K2")
 
      Dim points As New Dictionary(Of String, Calculator.PointData)
@@ -693,8 +693,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     processedRunResults.Reagents.K2(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     processedRunResults.Reagents.K2(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -704,7 +704,7 @@ Partial Public Class Calculator
     ReDim processedRunResults.Reagents.Kminus(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.ProcessedMeasuredValues.ReagentValues("Kminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -756,8 +756,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     processedRunResults.Reagents.Kminus(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     processedRunResults.Reagents.Kminus(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -767,7 +767,7 @@ Partial Public Class Calculator
     ReDim processedRunResults.Reagents.Bminus(context.ProcessedMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.ProcessedMeasuredValues.ReagentValues("Bminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -819,8 +819,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     processedRunResults.Reagents.Bminus(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     processedRunResults.Reagents.Bminus(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -830,7 +830,7 @@ Partial Public Class Calculator
     ReDim processedRunResults.Reagents.K3(context.ProcessedMeasuredValues.ReagentValues("K3").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.ProcessedMeasuredValues.ReagentValues("K3")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -882,8 +882,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     processedRunResults.Reagents.K3(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     processedRunResults.Reagents.K3(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -989,7 +989,7 @@ Partial Public Class Calculator
     ReDim filteredRunResults.Reagents.K1(context.FilteredMeasuredValues.ReagentValues("K1").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.FilteredMeasuredValues.ReagentValues("K1")
 
      Dim points As New Dictionary(Of String, Calculator.PointData)
@@ -1042,8 +1042,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     filteredRunResults.Reagents.K1(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     filteredRunResults.Reagents.K1(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -1054,7 +1054,7 @@ Partial Public Class Calculator
     ReDim filteredRunResults.Reagents.K2(context.FilteredMeasuredValues.ReagentValues("K2").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.FilteredMeasuredValues.ReagentValues("K2")
 
      Dim points As New Dictionary(Of String, Calculator.PointData)
@@ -1107,8 +1107,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     filteredRunResults.Reagents.K2(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     filteredRunResults.Reagents.K2(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -1118,7 +1118,7 @@ Partial Public Class Calculator
     ReDim filteredRunResults.Reagents.Kminus(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.FilteredMeasuredValues.ReagentValues("Kminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -1170,8 +1170,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     filteredRunResults.Reagents.Kminus(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     filteredRunResults.Reagents.Kminus(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -1181,7 +1181,7 @@ Partial Public Class Calculator
     ReDim filteredRunResults.Reagents.Bminus(context.FilteredMeasuredValues.ReagentValues("Bminus").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.FilteredMeasuredValues.ReagentValues("Bminus")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -1233,8 +1233,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     filteredRunResults.Reagents.Bminus(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     filteredRunResults.Reagents.Bminus(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
@@ -1244,7 +1244,7 @@ Partial Public Class Calculator
     ReDim filteredRunResults.Reagents.K3(context.FilteredMeasuredValues.ReagentValues("K3").Count - 1)
 
 
-    Dim graphIndex = 0
+    Dim measureIndex = 0
     For Each measure In context.FilteredMeasuredValues.ReagentValues("K3")
      Dim points As New Dictionary(Of String, Calculator.PointData)
      If measure.Points.ContainsKey("Mix1") Then
@@ -1296,8 +1296,8 @@ Partial Public Class Calculator
       points.Add("Mix1", pointData)
      End If
      'measure
-     filteredRunResults.Reagents.K3(graphIndex) = New Calculator.MeasureData(points)
-     graphIndex += 1
+     filteredRunResults.Reagents.K3(measureIndex) = New Calculator.MeasureData(points)
+     measureIndex += 1
     Next
    End If
   End If
